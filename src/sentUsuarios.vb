@@ -111,6 +111,7 @@ Public Class sentUsuarios
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -127,6 +128,7 @@ Public Class sentUsuarios
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -204,10 +206,10 @@ Public Class sentUsuarios
                 Codigo = 0
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
 
         Finally
+            ser.Cerrar(sqlc)
         End Try
         Return Codigo
     End Function
