@@ -22,7 +22,7 @@ Public Class sentUsuarios
             sql = "DECLARE @CODIGO AS NUMERIC(18) SET @CODIGO = (SELECT ISNULL(MAX(CODUSUARIO), 0) + 1 FROM USUARIO) INSERT INTO USUARIO(CODUSUARIO, DESUSUARIO, PASSUSUARIO, NIVELCUENTA, USUGRA,  CODEMPRESA, FECGRA)  VALUES (@CODIGO, @DESUSUARIO, @PASSUSUARIO, " & Nivel & ", @USUGRA, " & CodEmpresa & ", GETDATE())"
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@DESUSUARIO", If(DescripcionUsuario, ""))
-            cmd.Parameters.AddWithValue("@PASSUSUARIO", If(Contraseña, ""))
+            cmd.Parameters.AddWithValue("@PASSUSUARIO", funcion.ColocaClave(If(Contraseña, "")))
             cmd.Parameters.AddWithValue("@USUGRA", If(UsuarioGra, ""))
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
@@ -54,7 +54,7 @@ Public Class sentUsuarios
             sql = "UPDATE USUARIO SET DESUSUARIO = @DESUSUARIO,  PASSUSUARIO = @PASSUSUARIO, NIVELCUENTA = " & Nivel & ",  USUGRA = " & UsuarioGra & ", FECGRA = GETDATE()  WHERE CODEMPRESA  = " & CodEmpresa & " AND CODUSUARIO = " & CodigoUsuario & " "
             cmd.Parameters.Clear()
             cmd.Parameters.AddWithValue("@DESUSUARIO", If(DescripcionUsuario, ""))
-            cmd.Parameters.AddWithValue("@PASSUSUARIO", If(Contrasena, ""))
+            cmd.Parameters.AddWithValue("@PASSUSUARIO", funcion.ColocaClave(If(Contrasena, "")))
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
             myTrans.Commit()
@@ -335,7 +335,7 @@ Public Class sentUsuarios
              " fechacaducidad= convert(varchar(10),dateadd(day,isnull(frecuencia,30),GETDATE()),103) " & _
              " WHERE CODEMPRESA  = " & CodEmpresa & " AND CODUSUARIO = " & CodigoUsuario & " "
             cmd.Parameters.Clear()
-            cmd.Parameters.AddWithValue("@CONTRASENA", If(Contrasena, ""))
+            cmd.Parameters.AddWithValue("@CONTRASENA", funcion.ColocaClave(If(Contrasena, "")))
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
             myTrans.Commit()

@@ -20,6 +20,12 @@ Public Class PruebasSentUsuarios
         Return tabla.Rows.Cast(Of DataRow).Select(Function(fila) String.Join(" ", fila.ItemArray)).ToArray()
     End Function
 
+    ' Whether a kept key is a salt and the password's PBKDF2 hash with it, in base 64, joined by ":".
+    Private Shared Function EsClaveDe(ByVal guardada As String, ByVal clave As String) As Boolean
+        Dim partes = guardada.Split(":"c)
+        Return partes.Length = 2 AndAlso partes(1) = Convert.ToBase64String(New Security.Cryptography.Rfc2898DeriveBytes(clave, Convert.FromBase64String(partes(0)), 10000, Security.Cryptography.HashAlgorithmName.SHA256).GetBytes(32))
+    End Function
+
     Private Function NuevoUsuario(ByVal empresa As Long) As Long
         Assert.True(usuarios.Insertar("ana", "clave", 2, "admin", empresa))
         Return CLng(Consultar("SELECT MAX(CODUSUARIO) FROM USUARIO WHERE CODEMPRESA = @p0", empresa)(0))
@@ -29,15 +35,18 @@ Public Class PruebasSentUsuarios
     Public Sub Insertar_guarda_cada_usuario_con_el_codigo_siguiente()
         Dim codigo = NuevoUsuario(10)
         Assert.True(usuarios.Insertar("luis", "otra", 1, "jefe", 10))
-        Assert.Equal({codigo & " ana clave 2 admin", codigo + 1 & " luis otra 1 jefe"},
-                     Consultar("SELECT CODUSUARIO, DESUSUARIO, PASSUSUARIO, NIVELCUENTA, USUGRA FROM USUARIO WHERE CODEMPRESA = @p0 ORDER BY CODUSUARIO", 10))
+        Assert.Equal({codigo & " ana 2 admin", codigo + 1 & " luis 1 jefe"},
+                     Consultar("SELECT CODUSUARIO, DESUSUARIO, NIVELCUENTA, USUGRA FROM USUARIO WHERE CODEMPRESA = @p0 ORDER BY CODUSUARIO", 10))
+        Dim claves = Consultar("SELECT PASSUSUARIO FROM USUARIO WHERE CODEMPRESA = @p0 ORDER BY CODUSUARIO", 10)
+        Assert.True(EsClaveDe(claves(0), "clave") AndAlso EsClaveDe(claves(1), "otra"))
     End Sub
 
     <Fact>
     Public Sub Modificar_cambia_los_datos_del_usuario()
         Dim codigo = NuevoUsuario(11)
         Assert.True(usuarios.Modificar(codigo, "ana maria", "nueva", 3, 7, 11))
-        Assert.Equal({"ana maria nueva 3 7"}, Consultar("SELECT DESUSUARIO, PASSUSUARIO, NIVELCUENTA, USUGRA FROM USUARIO WHERE CODUSUARIO = @p0", codigo))
+        Assert.Equal({"ana maria 3 7"}, Consultar("SELECT DESUSUARIO, NIVELCUENTA, USUGRA FROM USUARIO WHERE CODUSUARIO = @p0", codigo))
+        Assert.True(EsClaveDe(Consultar("SELECT PASSUSUARIO FROM USUARIO WHERE CODUSUARIO = @p0", codigo)(0), "nueva"))
     End Sub
 
     <Fact>
@@ -59,7 +68,9 @@ Public Class PruebasSentUsuarios
     <Fact>
     Public Sub DsRecorrerDescripcion_da_nombre_contraseña_y_nivel()
         Dim codigo = NuevoUsuario(16)
-        Assert.Equal("ana clave 2", String.Join(" ", usuarios.DsRecorrerDescripcion(codigo).Rows.Cast(Of DataRow).Single().ItemArray))
+        Dim fila = usuarios.DsRecorrerDescripcion(codigo).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("ana 2", fila("DESUSUARIO") & " " & fila("NIVELCUENTA"))
+        Assert.True(EsClaveDe(fila("PASSUSUARIO"), "clave"))
     End Sub
 
     <Fact>
@@ -114,12 +125,15 @@ Public Class PruebasSentUsuarios
     <Fact>
     Public Sub ModificarContraseña_guarda_la_clave_y_caduca_tras_la_frecuencia()
         Dim codigo = NuevoUsuario(24)
-        Dim caducidad = Function(dias As Integer) Date.Today.AddDays(dias).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
-        Const Clave As String = "SELECT CONTRASEÑA, fechacaducidad FROM USUARIO WHERE CODUSUARIO = @p0"
+        Dim comprobar = Sub(clave As String, dias As Integer)
+                            Dim guardada = Consultar("SELECT CONTRASEÑA, fechacaducidad FROM USUARIO WHERE CODUSUARIO = @p0", codigo).Single().Split(" "c)
+                            Assert.True(EsClaveDe(guardada(0), clave))
+                            Assert.Equal(Date.Today.AddDays(dias).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture), guardada(1))
+                        End Sub
         Assert.True(usuarios.ModificarContraseña(codigo, "ana", "secreta", 2, 7, 24))
-        Assert.Equal({"secreta " & caducidad(30)}, Consultar(Clave, codigo))
+        comprobar("secreta", 30)
         Consultar("UPDATE USUARIO SET frecuencia = @p1 WHERE CODUSUARIO = @p0", codigo, 10)
         Assert.True(usuarios.ModificarContraseña(codigo, "ana", "otra", 2, 7, 24))
-        Assert.Equal({"otra " & caducidad(10)}, Consultar(Clave, codigo))
+        comprobar("otra", 10)
     End Sub
 End Class
